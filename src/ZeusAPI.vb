@@ -10,7 +10,7 @@ Imports System.Web.Script.Serialization
 Imports System.Security.Cryptography
 
 
-Class ZeusAPI
+Public Class ZeusAPI
     ''' <summary>
     ''' This is the parsed form of one raw HTTP reply. The payload holds decrypted and decompressed
     ''' text for 200 replies, and the raw body for any other status.
