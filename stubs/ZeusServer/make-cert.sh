@@ -1,0 +1,13 @@
+#!/usr/bin/env bash
+# Makes a self-signed certificate for localhost, for the stand-in's TLS mode, and has Mono trust it.
+# Writes localhost.pem, localhost.key and localhost.pfx (password "zeus") beside this script.
+set -e
+cd "$(dirname "$0")"
+if [ ! -f localhost.pfx ]; then
+  openssl req -x509 -newkey rsa:2048 -nodes -days 365 -subj /CN=localhost \
+    -addext subjectAltName=DNS:localhost -keyout localhost.key -out localhost.pem 2>/dev/null
+  # Mono can't read OpenSSL 3's default PFX encryption.
+  openssl pkcs12 -export -in localhost.pem -inkey localhost.key -out localhost.pfx -passout pass:zeus \
+    -certpbe PBE-SHA1-3DES -keypbe PBE-SHA1-3DES -macalg sha1
+fi
+cert-sync --quiet --user localhost.pem
