@@ -27,6 +27,7 @@ Public Class StandIn
         Dim certificate As X509Certificate2 = Nothing
         If tls Then certificate = New X509Certificate2(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "stubs", "ZeusServer", "localhost.pfx"), "zeus")
         Server = New Server(dataFile, certificate)
+        File.Delete(dataFile)
         Server.Start(0)
         Me.tls = tls
     End Sub
