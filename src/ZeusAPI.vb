@@ -59,8 +59,8 @@ Public Class ZeusAPI
 
         ''' <summary>
         ''' Both parse and print use this form: two-digit day and month, four-digit year, a
-        ''' semicolon, then 24-hour time with milliseconds. In a custom .NET format ":" stands for
-        ''' the current culture's time separator, both when writing and when reading.
+        ''' semicolon, then 24-hour time with milliseconds, in the invariant culture's calendar and
+        ''' separators, both when writing and when reading.
         ''' </summary>
         Const _dateFormat As String = "dd-MM-yyyy;HH:mm:ss.fff"
 
@@ -78,7 +78,7 @@ Public Class ZeusAPI
                     Case "lastConnectionTime"
                         ' A value that is missing or does not match the format throws. The
                         ' caller's Try then turns that into "Incorrect data received."
-                        v.lastConnectionTime = Date.ParseExact(TryCast(dictionary(key), String), _dateFormat, Nothing)
+                        v.lastConnectionTime = Date.ParseExact(TryCast(dictionary(key), String), _dateFormat, CultureInfo.InvariantCulture)
                     Case "RSSI"
                         v.RSSI = Convert.ToInt32(dictionary(key))
                     Case "PowerSupply"
@@ -103,7 +103,7 @@ Public Class ZeusAPI
             Dim result As IDictionary(Of String, Object) = New Dictionary(Of String, Object)()
             ' An unset date is written as DateTime's default value in this same format; it is not
             ' left out.
-            result("lastConnectionTime") = v.lastConnectionTime.ToString(_dateFormat)
+            result("lastConnectionTime") = v.lastConnectionTime.ToString(_dateFormat, CultureInfo.InvariantCulture)
             result("RSSI") = v.RSSI
             result("PowerSupply") = v.PowerSupply
             result("values") = v.values
@@ -167,7 +167,7 @@ Public Class ZeusAPI
             For Each key As String In dictionary.Keys
                 Select Case key
                     Case "DateOfRecord"
-                        v.DateOfRecord = Date.ParseExact(TryCast(dictionary(key), String), _dateFormat, Nothing)
+                        v.DateOfRecord = Date.ParseExact(TryCast(dictionary(key), String), _dateFormat, CultureInfo.InvariantCulture)
                     Case "Value"
                         v.Value = Convert.ToSingle(dictionary(key))
                     Case "Reason"
@@ -185,7 +185,7 @@ Public Class ZeusAPI
 
             Dim v As Historical = CType(obj, Historical)
             Dim result As IDictionary(Of String, Object) = New Dictionary(Of String, Object)()
-            result("DateOfRecord") = v.DateOfRecord.ToString(_dateFormat)
+            result("DateOfRecord") = v.DateOfRecord.ToString(_dateFormat, CultureInfo.InvariantCulture)
             result("Value") = v.Value
             result("Reason") = v.Reason
             result("ChannelID") = v.ChannelID
@@ -245,7 +245,7 @@ Public Class ZeusAPI
                     Case "StationID"
                         v.StationID = dictionary(key)
                     Case "DateOfRecord"
-                        v.DateOfRecord = Date.ParseExact(TryCast(dictionary(key), String), _dateFormat, Nothing)
+                        v.DateOfRecord = Date.ParseExact(TryCast(dictionary(key), String), _dateFormat, CultureInfo.InvariantCulture)
                     Case "Reason"
                         v.Reason = Convert.ToInt32(dictionary(key))
                     Case "ChannelID"
@@ -266,7 +266,7 @@ Public Class ZeusAPI
             Dim v As Alarms = CType(obj, Alarms)
             Dim result As IDictionary(Of String, Object) = New Dictionary(Of String, Object)()
             result("StationID") = v.StationID
-            result("DateOfRecord") = v.DateOfRecord.ToString(_dateFormat)
+            result("DateOfRecord") = v.DateOfRecord.ToString(_dateFormat, CultureInfo.InvariantCulture)
             result("Reason") = v.Reason
             result("ChannelID") = v.ChannelID
             result("AlarmText") = v.AlarmText
@@ -309,7 +309,7 @@ Public Class ZeusAPI
         ''' </summary>
         Public Sub New(ByRef Weekdays As List(Of String), ActivationTime As Date, Duration As UInteger)
             Me.Weekdays = Weekdays
-            Me.ActivationTime = ActivationTime.ToString("HH:mm")
+            Me.ActivationTime = ActivationTime.ToString("HH:mm", CultureInfo.InvariantCulture)
             Me.Duration = Duration
         End Sub
     End Class
@@ -714,7 +714,7 @@ Public Class ZeusAPI
             Dim uri As String = ""
             Try
                 ' These dates go out without milliseconds, unlike the dates in the JSON bodies.
-                uri = "historical/" & HttpUtility.UrlEncode(stationID, Encoding.UTF8) & "?Accept-Encoding=gzip&startDate=" & startDate.ToString("dd-MM-yyyy;HH:mm:ss") & "&endDate=" & endDate.ToString("dd-MM-yyyy;HH:mm:ss") & "&channelView="
+                uri = "historical/" & HttpUtility.UrlEncode(stationID, Encoding.UTF8) & "?Accept-Encoding=gzip&startDate=" & startDate.ToString("dd-MM-yyyy;HH:mm:ss", CultureInfo.InvariantCulture) & "&endDate=" & endDate.ToString("dd-MM-yyyy;HH:mm:ss", CultureInfo.InvariantCulture) & "&channelView="
             Catch ex As Exception
                 ZeusAPILastError = "Incorrect input values: Date."
                 Return Nothing
@@ -794,7 +794,7 @@ Public Class ZeusAPI
             If String.IsNullOrWhiteSpace(sinceThisRawValue) Then
                 If Not IsNothing(startDate) And Not IsNothing(endDate) Then
                     Try
-                        uri &= "startDate=" & startDate.ToString("dd-MM-yyyy;HH:mm:ss") & "&endDate=" & endDate.ToString("dd-MM-yyyy;HH:mm:ss")
+                        uri &= "startDate=" & startDate.ToString("dd-MM-yyyy;HH:mm:ss", CultureInfo.InvariantCulture) & "&endDate=" & endDate.ToString("dd-MM-yyyy;HH:mm:ss", CultureInfo.InvariantCulture)
                         uriCorrect = True
                     Catch
                         uriCorrect = False
@@ -804,7 +804,7 @@ Public Class ZeusAPI
                 End If
             Else
                 ' When a raw value is given, startDate and endDate are ignored completely.
-                uri &= "rawAlarm=" & sinceThisRawValue
+                uri &= "rawAlarm=" & HttpUtility.UrlEncode(sinceThisRawValue, Encoding.UTF8)
                 uriCorrect = True
             End If
 
@@ -1356,7 +1356,7 @@ Public Class ZeusAPI
                     End If
                 End If
             End If
-            Mirelor.myLOG.AppendLine("request en funcion: " & request)
+            Mirelor.myLOG.AppendLine("request en funcion: " & If(String.IsNullOrEmpty(AuthToken), request, request.Replace(AuthToken, "***")))
 
             Return request
         End Function
@@ -1403,7 +1403,7 @@ Public Class ZeusAPI
         Private Function ProccessRespond(httpRespond As String, decrypt As Boolean, Optional decompress As Boolean = False) As HTTPResponse
             Mirelor.myLOG.AppendLine("Entrando en ProccessRespond")
 
-            Mirelor.myLOG.AppendLine("httpRespond ProccessRespond: " & httpRespond)
+            Mirelor.myLOG.AppendLine("httpRespond ProccessRespond: " & If(decrypt, httpRespond, "(sign-in reply, not logged)"))
             Mirelor.myLOG.AppendLine("decrypt ProccessRespond: " & decrypt.ToString)
             Mirelor.myLOG.AppendLine("decompress ProccessRespond: " & decompress.ToString)
 
@@ -1425,7 +1425,7 @@ Public Class ZeusAPI
 
             'header lines recorrer de 1 hasta el final
             For i As Integer = 1 To headersLines.Length - 1
-                myResponse.headers.Add(headersLines(i).Substring(0, headersLines(i).IndexOf(":")), headersLines(i).Substring(headersLines(i).IndexOf(":") + 1))
+                If headersLines(i).Contains(":") Then myResponse.headers(headersLines(i).Substring(0, headersLines(i).IndexOf(":"))) = headersLines(i).Substring(headersLines(i).IndexOf(":") + 1)
             Next
 
             'payload
@@ -1517,6 +1517,7 @@ Public Class ZeusAPI
             Mirelor.myLOG.AppendLine("OptionDecrypt CreateSendReceive: " & OptionDecrypt.ToString)
             Mirelor.myLOG.AppendLine("Attempts CreateSendReceive: " & Attempts.ToString)
             Mirelor.myLOG.AppendLine("AuthRequest CreateSendReceive: " & AuthRequest.ToString)
+            ZeusAPILastError = ""
 
             'Creamos valor de retorno
             Dim myResponse As New HTTPResponse
@@ -1532,7 +1533,7 @@ Public Class ZeusAPI
                 'Creamos la petición a enviar y enviamos.
                 Dim request As String = CreateRequest(method, resource, payload, AcceptEncoding, ContentEncoding)
 
-                Mirelor.myLOG.AppendLine("Request en CreateSendReceive: " & request)
+                Mirelor.myLOG.AppendLine("Request en CreateSendReceive: " & If(String.IsNullOrEmpty(AuthToken), request, request.Replace(AuthToken, "***")))
 
                 'Create the request or error
                 If String.IsNullOrWhiteSpace(request) Then
@@ -1549,7 +1550,7 @@ Public Class ZeusAPI
                 Dim reintentos As Integer = 0
 
                 'Conection to the server.
-                Dim socket As New System.Net.Sockets.TcpClient
+                Dim socket As System.Net.Sockets.TcpClient = Nothing
                 Dim networkStream2 As NetworkStream = Nothing
                 Dim SSLnetworkStream As SslStream = Nothing
                 Dim sendResource As String = ""
@@ -1561,6 +1562,7 @@ Public Class ZeusAPI
                 Catch ex As Exception
                     ZeusAPILastError = "Unable to connect with ZeusServer."
                     Mirelor.myLOG.AppendLine("ERROR en Socket CreateSendReceive: " & ZeusAPILastError)
+                    If socket IsNot Nothing Then socket.Close()
                     Return Nothing
                 End Try
 
@@ -1679,9 +1681,9 @@ Public Class ZeusAPI
                             End If
 
                         Case "400"    ' Bad request or resource
-                            ' This uses &=, so the reason is added to whatever ZeusAPILastError
-                            ' already holds. After an earlier 401 attempt, for example, it follows
-                            ' the text "Request Authentication failure.".
+                            ' This uses &=, so the reason is added to whatever this call's earlier
+                            ' attempts left in ZeusAPILastError, such as "Request Authentication
+                            ' failure." from a failed re-sign-in.
                             ZeusAPILastError &= "Reason: Bad Request." & If(String.IsNullOrWhiteSpace(myResponse.payload), "", " -- Server message: " & myResponse.payload)
                             triesCounter = Attempts
                             Mirelor.myLOG.AppendLine("ERROR 400 CreateSendReceive: Fin de intentos " & ZeusAPILastError)

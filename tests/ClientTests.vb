@@ -20,9 +20,14 @@ Public Class ClientTests
     <Fact>
     Public Sub SignsIn()
         Using standIn As New StandIn()
+            Mirelor.myLOG.Clear()
             Dim client = standIn.Client()
             Assert.True(client.IsCreated())
             Assert.Equal("", client.GetZeusApiLastError())
+            ' The stand-in's tokens are 32 hex digits; neither the sign-in reply nor a request's
+            ' Authorization header may put one in the log.
+            client.Stations()
+            Assert.DoesNotMatch("[0-9a-f]{32}", Mirelor.myLOG.ToString())
         End Using
     End Sub
 

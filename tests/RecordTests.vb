@@ -22,15 +22,15 @@ Public Class RecordTests
         Using standIn As New StandIn()
             Dim client = standIn.Client()
             Dim alarms As New List(Of ZeusAPI.Alarms) From {
-                New ZeusAPI.Alarms("A1", New Date(2026, 12, 1, 8, 0, 0), 1, 1, "Level high", "R-1"),
+                New ZeusAPI.Alarms("A1", New Date(2026, 12, 1, 8, 0, 0), 1, 1, "Level high", "R-1 a&b"),
                 New ZeusAPI.Alarms("C3", New Date(2026, 12, 2, 8, 0, 0), 2, 1, "Pressure low", "R-2"),
                 New ZeusAPI.Alarms("A1", New Date(2026, 12, 5, 8, 0, 0), 1, 2, "Flow high", "R-3")}
             Assert.True(client.SetAlarms(alarms))
             Dim inRange = client.GetAlarm(New Date(2026, 12, 1), New Date(2026, 12, 3))
-            Assert.Equal({"R-1", "R-2"}, inRange.Select(Function(a) a.RawValue))
+            Assert.Equal({"R-1 a&b", "R-2"}, inRange.Select(Function(a) a.RawValue))
             Assert.Equal("Pressure low", inRange(1).AlarmText)
             Assert.Equal(New Date(2026, 12, 2, 8, 0, 0), inRange(1).DateOfRecord)
-            Assert.Equal({"R-2", "R-3"}, client.GetAlarm(Nothing, Nothing, "R-1").Select(Function(a) a.RawValue))
+            Assert.Equal({"R-2", "R-3"}, client.GetAlarm(Nothing, Nothing, "R-1 a&b").Select(Function(a) a.RawValue))
         End Using
     End Sub
 
