@@ -739,17 +739,17 @@ Public Class ZeusAPI
             End If
 
             If uriCorrect Then
-                Dim myResponse2 As ZeusAPI.HTTPResponse
-                myResponse2 = CreateSendReceive("GET", uri, Nothing, True, False, True)
+                Dim myResponse As HTTPResponse
+                myResponse = CreateSendReceive("GET", uri, Nothing, True, False, True)
                 ' Comprobar que myResponse no esta vacio
-                If IsNothing(myResponse2) Then
+                If IsNothing(myResponse) Then
                     Return Nothing
                 End If
 
                 ' Reaching this point means the status was 200. Historical entries are read by
                 ' HistoricalConverter so their dates use the shared format.
-                If myResponse2.statusCode = "200" Then
-                    If String.IsNullOrWhiteSpace(myResponse2.payload) Then
+                If myResponse.statusCode = "200" Then
+                    If String.IsNullOrWhiteSpace(myResponse.payload) Then
                         ZeusAPILastError = "Incorrect data received."
                         myDeserializedClass = Nothing
                     Else
@@ -757,7 +757,7 @@ Public Class ZeusAPI
                             Dim myDeserializer As New System.Web.Script.Serialization.JavaScriptSerializer
                             Dim converters() As JavaScriptConverter = {New HistoricalConverter}
                             myDeserializer.RegisterConverters(converters)
-                            myDeserializedClass = myDeserializer.Deserialize(Of List(Of Historical))(myResponse2.payload)
+                            myDeserializedClass = myDeserializer.Deserialize(Of List(Of Historical))(myResponse.payload)
                             ZeusAPILastError = ""
                         Catch ex As Exception
                             ZeusAPILastError = "Incorrect data received."
@@ -1002,13 +1002,13 @@ Public Class ZeusAPI
             ' space-separated "HH:mm-duration@letters" slots.
             Dim uri As String = "PR" & output.ToString & "="
 
-            For Each val In myFrameTime
-                uri &= val.ActivationTime & "-" & val.Duration.ToString & "@"
-                For Each val2 As String In val.Weekdays
+            For Each period In myFrameTime
+                uri &= period.ActivationTime & "-" & period.Duration.ToString & "@"
+                For Each weekdayLetters As String In period.Weekdays
                     ' Each entry must be one or more of these letters. An empty entry fails the
                     ' check, but an empty Weekdays list is allowed and leaves nothing after "@".
-                    If Regex.IsMatch(val2, "^[LMXJVSD]+$") Then
-                        uri &= val2
+                    If Regex.IsMatch(weekdayLetters, "^[LMXJVSD]+$") Then
+                        uri &= weekdayLetters
                     Else
                         ZeusAPILastError = "Incorrect input values: myFrameTime.Weekdays format."
                         Return False
@@ -1027,10 +1027,10 @@ Public Class ZeusAPI
             uri = uri.TrimEnd()
 
             payload = ""
-            Dim myDeserializer As New JavaScriptSerializer
+            Dim mySerializer As New JavaScriptSerializer
 
             Try
-                payload = myDeserializer.Serialize(New KeyValue(destination, uri))
+                payload = mySerializer.Serialize(New KeyValue(destination, uri))
             Catch ex As Exception
                 ZeusAPILastError = "Incorrect input values: destination | messageText."
                 Return False
@@ -1074,10 +1074,10 @@ Public Class ZeusAPI
 
             Dim payload As String
             payload = ""
-            Dim myDeserializer As New JavaScriptSerializer
+            Dim mySerializer As New JavaScriptSerializer
 
             Try
-                payload = myDeserializer.Serialize(New KeyValue(destination, messageText))
+                payload = mySerializer.Serialize(New KeyValue(destination, messageText))
             Catch ex As Exception
                 ZeusAPILastError = "Incorrect input values: destination | messageText."
                 Return False
@@ -1121,12 +1121,12 @@ Public Class ZeusAPI
 
             Dim payload As String
             payload = ""
-            Dim myDeserializer As New JavaScriptSerializer
+            Dim mySerializer As New JavaScriptSerializer
             Dim converters() As JavaScriptConverter = {New HistoricalConverter}
-            myDeserializer.RegisterConverters(converters)
+            mySerializer.RegisterConverters(converters)
 
             Try
-                payload = myDeserializer.Serialize(historicalValues)
+                payload = mySerializer.Serialize(historicalValues)
             Catch ex As Exception
                 ZeusAPILastError = "Incorrect input values: historicalValues."
                 Return False
@@ -1165,12 +1165,12 @@ Public Class ZeusAPI
 
             Dim payload As String
             payload = ""
-            Dim myDeserializer As New JavaScriptSerializer
+            Dim mySerializer As New JavaScriptSerializer
             Dim converters() As JavaScriptConverter = {New AlarmConverter}
-            myDeserializer.RegisterConverters(converters)
+            mySerializer.RegisterConverters(converters)
 
             Try
-                payload = myDeserializer.Serialize(alarmValues)
+                payload = mySerializer.Serialize(alarmValues)
             Catch ex As Exception
                 ZeusAPILastError = "Incorrect input values: alarmValues."
                 Return False
@@ -1212,12 +1212,12 @@ Public Class ZeusAPI
 
             Dim payload As String
             payload = ""
-            Dim myDeserializer As New JavaScriptSerializer
+            Dim mySerializer As New JavaScriptSerializer
             Dim converters() As JavaScriptConverter = {New LastKnownValuesConverter}
-            myDeserializer.RegisterConverters(converters)
+            mySerializer.RegisterConverters(converters)
 
             Try
-                payload = myDeserializer.Serialize(values)
+                payload = mySerializer.Serialize(values)
             Catch ex As Exception
                 ZeusAPILastError = "Incorrect input values: values."
                 Return False
@@ -1312,12 +1312,12 @@ Public Class ZeusAPI
                 ' Only these four methods, with a non-blank resource, produce a request. Anything
                 ' else returns an empty string.
                 If httpMethod = "GET" Or httpMethod = "POST" Or httpMethod = "DELETE" Or httpMethod = "PUT" Then
-                    Dim myHeaders As String = ""
+                    Dim requestLine As String = ""
                     Dim headers As String = ""
                     ' Query strings in the resource, such as "Accept-Encoding=gzip", go out as
                     ' part of the request line. No Accept-Encoding or Content-Encoding header is
                     ' added.
-                    myHeaders = httpMethod & " /api/v1/" & URIResource & " HTTP/1.1"
+                    requestLine = httpMethod & " /api/v1/" & URIResource & " HTTP/1.1"
                     headers = "User-Agent: ZeusClient APIRest" & vbCrLf
                     ' The "r" format is the RFC 1123 form, and the value is converted to UTC first
                     ' so it matches the GMT suffix that format prints.
@@ -1331,7 +1331,7 @@ Public Class ZeusAPI
 
                     ' The status line and headers end with an empty line. The encrypted body, if
                     ' there is one, is appended directly after it.
-                    request = myHeaders & vbCrLf & headers & vbCrLf
+                    request = requestLine & vbCrLf & headers & vbCrLf
 
                     If Not String.IsNullOrWhiteSpace(payload) Then
                         Try
@@ -1547,11 +1547,11 @@ Public Class ZeusAPI
                 Dim networkStream As System.IO.Stream
                 Dim bufferedStream As System.IO.BufferedStream
                 Dim bytesRead As Integer = 0
-                Dim reintentos As Integer = 0
+                Dim readCount As Integer = 0
 
                 'Conection to the server.
                 Dim socket As System.Net.Sockets.TcpClient = Nothing
-                Dim networkStream2 As NetworkStream = Nothing
+                Dim socketStream As NetworkStream = Nothing
                 Dim SSLnetworkStream As SslStream = Nothing
                 Dim sendResource As String = ""
 
@@ -1566,15 +1566,15 @@ Public Class ZeusAPI
                     Return Nothing
                 End Try
 
-                networkStream2 = socket.GetStream()
+                socketStream = socket.GetStream()
 
                 If SSL = False Then
-                    networkStream = networkStream2
+                    networkStream = socketStream
                 Else
                     ' The callback decides whether the server certificate is accepted. The stream
                     ' does not own the inner NetworkStream; it is released when the socket is
                     ' closed.
-                    SSLnetworkStream = New SslStream(networkStream2, False, AddressOf ValidateServerCertificate, Nothing)
+                    SSLnetworkStream = New SslStream(socketStream, False, AddressOf ValidateServerCertificate, Nothing)
                     Try
                         ' The IP string is used as the target host name, so the certificate name
                         ' check is made against that exact string.
@@ -1607,7 +1607,7 @@ Public Class ZeusAPI
 
                 ' Get response by the server
                 Do
-                    Mirelor.myLOG.AppendLine("Recibiendo respond de ZeusServer iteracion CreateSendReceive: " & reintentos.ToString)
+                    Mirelor.myLOG.AppendLine("Recibiendo respond de ZeusServer iteracion CreateSendReceive: " & readCount.ToString)
                     Try
                         Dim bytes(2048) As Byte
                         ' The request written above may still be sitting in the BufferedStream.
@@ -1632,7 +1632,7 @@ Public Class ZeusAPI
                         Exit Do
                     End If
 
-                    reintentos += 1
+                    readCount += 1
 
                 Loop While bytesRead > 0
 
@@ -1805,7 +1805,7 @@ Public Class ZeusAPI
             End If
 
             Dim IVString As String = ""
-            Dim SizeString As String = ""
+            Dim CipherString As String = ""
             ' The IV is always 16 bytes, and Base64 of 16 bytes is exactly 24 characters including
             ' "==" padding. So the first 24 characters are the IV and anything shorter than 25
             ' cannot also hold ciphertext.
@@ -1815,16 +1815,16 @@ Public Class ZeusAPI
                 ' Splitting at a fixed offset only works because EncryptString_Aes writes the
                 ' Base64 IV first and then the Base64 ciphertext, with no separator between them.
                 IVString = encryptedString.Substring(0, 24)
-                SizeString = encryptedString.Substring(24)
+                CipherString = encryptedString.Substring(24)
             End If
 
-            'Comprobamos Size
-            If String.IsNullOrWhiteSpace(SizeString) Then
+            'Comprobamos CipherString
+            If String.IsNullOrWhiteSpace(CipherString) Then
                 Throw New ArgumentNullException("Size.")
             End If
 
             Dim payload As Byte()
-            payload = System.Convert.FromBase64String(SizeString)
+            payload = System.Convert.FromBase64String(CipherString)
 
             If _Key Is Nothing OrElse _Key.Length <= 0 Then
                 Throw New ArgumentNullException("Key")
