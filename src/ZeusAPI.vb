@@ -85,7 +85,6 @@ Public Class ZeusAPI
                         v.PowerSupply = dictionary(key)
                     Case "values"
                         v.values = New Dictionary(Of String, Single)
-                        Dim elementsDictionary As Dictionary(Of String, Object) = dictionary(key)
                         For Each element In dictionary(key)
                             ' Every value must convert to Single. One value that does not convert
                             ' fails the whole object.
@@ -173,7 +172,7 @@ Public Class ZeusAPI
                     Case "Reason"
                         v.Reason = dictionary(key)
                     Case "ChannelID"
-                        v.ChannelID = Convert.ToInt32((dictionary(key)))
+                        v.ChannelID = Convert.ToInt32(dictionary(key))
                 End Select
             Next
 
@@ -203,8 +202,6 @@ Public Class ZeusAPI
         Public RawValue As String = ""
 
         Public Sub New()
-            RawValue = ""
-
             StationID = ""
             DateOfRecord = Nothing
             Reason = 0
@@ -249,7 +246,7 @@ Public Class ZeusAPI
                     Case "Reason"
                         v.Reason = Convert.ToInt32(dictionary(key))
                     Case "ChannelID"
-                        v.ChannelID = Convert.ToInt32((dictionary(key)))
+                        v.ChannelID = Convert.ToInt32(dictionary(key))
                     Case "AlarmText"
                         v.AlarmText = dictionary(key)
                     Case "RawValue"
@@ -398,7 +395,7 @@ Public Class ZeusAPI
             End If
 
             Dim myResponse As HTTPResponse
-            Dim myDeserializedClass As New List(Of String)
+            Dim myDeserializedClass As List(Of String)
 
             myDeserializedClass = Nothing
 
@@ -439,7 +436,7 @@ Public Class ZeusAPI
 
         Public Function OnlineStation() As List(Of String)
             Dim myResponse As HTTPResponse
-            Dim myDeserializedClass As New List(Of String)
+            Dim myDeserializedClass As List(Of String)
 
             myDeserializedClass = Nothing
 
@@ -475,7 +472,7 @@ Public Class ZeusAPI
 
         Public Function PendingMessages() As List(Of KeyValue)
             Dim myResponse As HTTPResponse
-            Dim myDeserializedClass As New List(Of KeyValue)
+            Dim myDeserializedClass As List(Of KeyValue)
 
             myDeserializedClass = Nothing
 
@@ -540,7 +537,6 @@ Public Class ZeusAPI
                     myDeserializedClass = Nothing
                 Else
                     Try
-                        myDeserializedClass = New StationProperties
                         Dim myDeserializer As New JavaScriptSerializer
                         myDeserializedClass = myDeserializer.Deserialize(Of StationProperties)(myResponse.payload)
                         ZeusAPILastError = ""
@@ -577,7 +573,6 @@ Public Class ZeusAPI
                     myDeserializedClass = Nothing
                 Else
                     Try
-                        myDeserializedClass = New Dictionary(Of String, StationProperties)
                         Dim myDeserializer As New JavaScriptSerializer
                         myDeserializedClass = myDeserializer.Deserialize(Of Dictionary(Of String, StationProperties))(myResponse.payload)
                         ZeusAPILastError = ""
@@ -620,7 +615,6 @@ Public Class ZeusAPI
                     myDeserializedClass = Nothing
                 Else
                     Try
-                        myDeserializedClass = New Dictionary(Of String, Object)
                         Dim myDeserializer As New JavaScriptSerializer
                         ' The serializer's default limit is 2,097,152 characters. Raising it lets
                         ' very large property sets load; the calls that keep the default fail on
@@ -661,7 +655,6 @@ Public Class ZeusAPI
                     myDeserializedClass = Nothing
                 Else
                     Try
-                        myDeserializedClass = New Dictionary(Of String, Dictionary(Of String, Object))
                         Dim myDeserializer As New JavaScriptSerializer
                         myDeserializedClass = myDeserializer.Deserialize(Of Dictionary(Of String, Dictionary(Of String, Object)))(myResponse.payload)
                         ZeusAPILastError = ""
@@ -825,7 +818,6 @@ Public Class ZeusAPI
                         myDeserializedClass = Nothing
                     Else
                         Try
-                            myDeserializedClass = New List(Of Alarms)
                             Dim myDeserializer As New System.Web.Script.Serialization.JavaScriptSerializer
                             Dim converters() As JavaScriptConverter = {New AlarmConverter}
                             myDeserializer.RegisterConverters(converters)
@@ -877,7 +869,6 @@ Public Class ZeusAPI
                     myDeserializedClass = Nothing
                 Else
                     Try
-                        myDeserializedClass = New LastKnownValues
                         Dim myDeserializer As New System.Web.Script.Serialization.JavaScriptSerializer
                         Dim converters() As JavaScriptConverter = {New LastKnownValuesConverter}
                         myDeserializer.RegisterConverters(converters)
@@ -917,7 +908,6 @@ Public Class ZeusAPI
                     myDeserializedClass = Nothing
                 Else
                     Try
-                        myDeserializedClass = New Dictionary(Of String, LastKnownValues)
                         Dim myDeserializer As New System.Web.Script.Serialization.JavaScriptSerializer
                         ' The combined values for all stations can go past the default length
                         ' limit, so the limit is raised here as well.
@@ -965,7 +955,6 @@ Public Class ZeusAPI
                     myDeserializedClass = Nothing
                 Else
                     Try
-                        myDeserializedClass = New List(Of ProgrammableRelayPeriod)
                         Dim myDeserializer As New JavaScriptSerializer
                         myDeserializedClass = myDeserializer.Deserialize(Of List(Of ProgrammableRelayPeriod))(myResponse.payload)
                         ZeusAPILastError = ""
@@ -1553,7 +1542,6 @@ Public Class ZeusAPI
                 Dim socket As System.Net.Sockets.TcpClient = Nothing
                 Dim socketStream As NetworkStream = Nothing
                 Dim SSLnetworkStream As SslStream = Nothing
-                Dim sendResource As String = ""
 
                 Try
                     socket = New TcpClient
@@ -1763,7 +1751,6 @@ Public Class ZeusAPI
             Dim cipherArray As Byte()
             Dim aesAlg = Aes.Create()
 
-            Dim _Key As Byte() = System.Convert.FromBase64String(Key)
             ' The key is the Base64-decoded AuthPass. It must decode to 16, 24 or 32 bytes, or
             ' setting Key throws. RequestAuthenticationToken and CreateRequest each turn that into
             ' their own failure.
