@@ -1306,7 +1306,7 @@ Public Class ZeusAPI
                     ' Query strings in the resource, such as "Accept-Encoding=gzip", go out as
                     ' part of the request line. No Accept-Encoding or Content-Encoding header is
                     ' added.
-                    requestLine = httpMethod & " /api/v1/" & URIResource & " HTTP/1.1"
+                    requestLine = httpMethod & " /api/" & APIVersion & "/" & URIResource & " HTTP/1.1"
                     headers = "User-Agent: ZeusClient APIRest" & vbCrLf
                     ' The "r" format is the RFC 1123 form, and the value is converted to UTC first
                     ' so it matches the GMT suffix that format prints.
