@@ -1,6 +1,6 @@
 ' A stand-in for the Zeus station server, which can't be had here; it is not the real server. It
 ' answers what ZeusAPI.Client sends, from a JSON data file loaded into memory at start, so that
-' every job of the library runs on this machine. It listens on 127.0.0.1 only, plain or, given a
+' every call of the library runs on this machine. It listens on 127.0.0.1 only, plain or, given a
 ' PFX certificate, over TLS. POSTs change the in-memory store, never the file. Messages are not
 ' delivered to any station: they wait in the pending list.
 Imports System.Collections.Specialized
