@@ -1345,9 +1345,16 @@ Public Class ZeusAPI
                     End If
                 End If
             End If
-            Mirelor.myLOG.AppendLine("request en funcion: " & If(String.IsNullOrEmpty(AuthToken), request, request.Replace(AuthToken, "***")))
+            Mirelor.myLOG.AppendLine("request en funcion: " & MaskToken(request))
 
             Return request
+        End Function
+
+        ''' <summary>
+        ''' The text with the current token written as "***", for the log.
+        ''' </summary>
+        Private Function MaskToken(text As String) As String
+            Return If(String.IsNullOrEmpty(AuthToken), text, text.Replace(AuthToken, "***"))
         End Function
 
         ''' <summary>
@@ -1522,7 +1529,7 @@ Public Class ZeusAPI
                 'Creamos la petición a enviar y enviamos.
                 Dim request As String = CreateRequest(method, resource, payload, AcceptEncoding, ContentEncoding)
 
-                Mirelor.myLOG.AppendLine("Request en CreateSendReceive: " & If(String.IsNullOrEmpty(AuthToken), request, request.Replace(AuthToken, "***")))
+                Mirelor.myLOG.AppendLine("Request en CreateSendReceive: " & MaskToken(request))
 
                 'Create the request or error
                 If String.IsNullOrWhiteSpace(request) Then
